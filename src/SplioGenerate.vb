@@ -335,6 +335,62 @@ Public Class SplioGenerate
 
     End Function
 
+    ''' <summary>
+    ''' Exports every article with its label and price.
+    ''' </summary>
+    Private Shared Function Products(fileName As String, ByRef result As String) As Boolean
+
+        Try
+            Using ctx As New dcSplioDataContext(gCxString)
+                Dim l = From a In ctx.Article Select String.Format("{0};""{1}"";{2}", a.id, a.libelle, a.pVente)
+
+                Using sw As New StreamWriter(fileName, False, System.Text.Encoding.UTF8)
+                    sw.WriteLine(gConfig.headers.First(Function(x) x.OutputType = OutputFileType.Products).FileHeader)
+                    For Each s In l
+                        sw.WriteLine(s)
+                    Next
+                End Using
+                result = String.Format("{0} lignes{1}", l.Count, vbCrLf)
+            End Using
+            Return True
+        Catch ex As Exception
+            result = ex.Message & vbCrLf
+            Return False
+        End Try
+
+    End Function
+
+    ''' <summary>
+    ''' Exports the lines of the tickets that Orders exports.
+    ''' </summary>
+    Private Shared Function OrderItems(fileName As String, days As Integer, ByRef result As String) As Boolean
+
+        Try
+            Using ctx As New dcSplioDataContext(gCxString)
+                ctx.CommandTimeout = 600
+                Dim li = From l In ctx.TicketLigne Join t In ctx.Ticket On l.idTicket Equals t.id Join c In ctx.Caisse On t.idCaisse Equals c.id Where _
+                        (c.date >= Date.Now.Date.AddDays(-days)) _
+                        And c.closed = True _
+                        And (t.optionTicket And 2) = 0 _
+                        And t.idFidel <> 0 _
+                        Select String.Format("{0};{1};{2};{3};{4}", l.idTicket, l.idArticle, l.pVente, l.remise, l.TVA)
+
+                Using sw As New StreamWriter(fileName, False, System.Text.Encoding.UTF8)
+                    sw.WriteLine(gConfig.headers.First(Function(x) x.OutputType = OutputFileType.OrderItems).FileHeader)
+                    For Each s In li
+                        sw.WriteLine(s)
+                    Next
+                End Using
+                result = String.Format("{0} lignes{1}", li.Count, vbCrLf)
+            End Using
+            Return True
+        Catch ex As Exception
+            result = ex.Message & vbCrLf
+            Return False
+        End Try
+
+    End Function
+
     Private Shared Function GetFileName(scope As String) As String
         ' Names have minute resolution, so two runs in the same minute overwrite each other's
         ' files.
