@@ -47,6 +47,23 @@ Public Class GenerationTests
     End Sub
 
     <Fact>
+    Public Sub StartExportsContactsOnlyWithArgumentAndSetsExitCode()
+        Add(Card(1, Date.Now))
+        Try
+            Program.Main({"contacts"})
+            Assert.Equal(0, Environment.ExitCode)
+            Assert.Null(Exported("stores"))
+
+            ' No opt-out report today, so the full export fails its last step.
+            Program.Main({})
+            Assert.Equal(1, Environment.ExitCode)
+            Assert.NotNull(Exported("stores"))
+        Finally
+            Environment.ExitCode = 0
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ProductsStepWritesEveryArticle()
         Add(New Article With {.id = 5, .libelle = "Savon", .pVente = 3.5D})
         Dim log As String = ""
