@@ -25,6 +25,7 @@ chown -R splio /srv/splio
 chown -R presta /srv/presta
 
 ssh-keygen -A >/dev/null
+awk '{print "[127.0.0.1]:2222", $1, $2}' /etc/ssh/ssh_host_*_key.pub > /etc/ssh/splio_known_hosts
 cat > /etc/ssh/sshd_splio_config <<CONF
 Port 2222
 ListenAddress 127.0.0.1

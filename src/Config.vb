@@ -12,6 +12,7 @@ Public Class Config
     Public SplioFTPPort As Integer
     Public SplioFTPUser As String
     Public SplioFTPPassword As String
+    Public SplioFTPKnownHostsFile As String
     Public SplioFTPUploadDirectory As String
     Public SplioFTPOptOutDir As String
     Public GenerateAllFidel As Boolean

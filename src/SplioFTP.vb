@@ -19,7 +19,8 @@ Public Class SplioFTP
             FTP.LicenseOwner = "ExampleLicenseOwner"
             FTP.LicenseKey = "YOUR-LICENSE-KEY"
             FTP.Protocol = FileTransferProtocol.SFTP
-            FTP.ServerValidation = SecureFTPServerValidationType.None
+            FTP.ServerValidation = SecureFTPServerValidationType.Automatic
+            FTP.KnownHosts.KnownHostsFile = gConfig.SplioFTPKnownHostsFile
             FTP.ServerAddress = gConfig.SplioFTPServer
             FTP.ServerPort = gConfig.SplioFTPPort
             FTP.UserName = gConfig.SplioFTPUser
@@ -72,7 +73,8 @@ Public Class SplioFTP
             FTP.LicenseOwner = "ExampleLicenseOwner"
             FTP.LicenseKey = "YOUR-LICENSE-KEY"
             FTP.Protocol = FileTransferProtocol.SFTP
-            FTP.ServerValidation = SecureFTPServerValidationType.None
+            FTP.ServerValidation = SecureFTPServerValidationType.Automatic
+            FTP.KnownHosts.KnownHostsFile = gConfig.SplioFTPKnownHostsFile
             FTP.ServerAddress = gConfig.SplioFTPServer
             FTP.ServerPort = gConfig.SplioFTPPort
             FTP.UserName = gConfig.SplioFTPUser

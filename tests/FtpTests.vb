@@ -38,6 +38,19 @@ Public Class FtpTests
     End Sub
 
     <Fact>
+    Public Sub SplioTransfersRefuseServerWhoseKeyIsNotKnown()
+        gConfig.SplioFTPKnownHostsFile = LocalFile("known_hosts", "")
+        File.WriteAllText(Path.Combine(gConfig.SplioFTPOptOutDir, "r.csv"), "content")
+        Dim log As String = ""
+
+        Assert.False(SplioFTP.Upload(LocalFile("a.csv", "a"), log))
+        Assert.False(SplioFTP.Download(gConfig.SplioFTPOptOutDir & "/r.csv", Path.Combine(ExportDir, "r.csv"), log))
+
+        Assert.Empty(Directory.GetFiles(gConfig.SplioFTPUploadDirectory))
+        Assert.False(File.Exists(Path.Combine(ExportDir, "r.csv")))
+    End Sub
+
+    <Fact>
     Public Sub OptOutBadLineIsLoggedAndFailsWhileOtherLinesApply()
         Add(Card(1, Date.Now), Card(2, Date.Now), Card(3, Date.Now))
         WriteOptOutReport("""1"";A", "bad;B", "3;C")

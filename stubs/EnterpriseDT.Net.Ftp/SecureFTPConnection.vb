@@ -13,7 +13,13 @@ Namespace EnterpriseDT.Net.Ftp
 
     Public Enum SecureFTPServerValidationType
         None
+        Automatic
     End Enum
+
+    Public Class SSHFTPKnownHosts
+        ''' <summary>OpenSSH known_hosts file holding the servers' public keys.</summary>
+        Public Property KnownHostsFile As String
+    End Class
 
     Public Class SecureFTPConnection
         Implements IDisposable
@@ -28,6 +34,7 @@ Namespace EnterpriseDT.Net.Ftp
         Public Property Password As String
         ''' <summary>Milliseconds.</summary>
         Public Property Timeout As Integer
+        Public ReadOnly Property KnownHosts As New SSHFTPKnownHosts
 
         Private sftp As SftpClient
         Private ftp As FtpClient
@@ -36,6 +43,7 @@ Namespace EnterpriseDT.Net.Ftp
             If Protocol = FileTransferProtocol.SFTP Then
                 sftp = New SftpClient(ServerAddress, ServerPort, UserName, Password)
                 sftp.ConnectionInfo.Timeout = TimeSpan.FromMilliseconds(Timeout)
+                If ServerValidation = SecureFTPServerValidationType.Automatic Then AddHandler sftp.HostKeyReceived, AddressOf CheckHostKey
                 sftp.Connect()
             Else
                 ftp = New FtpClient(ServerAddress, UserName, Password, ServerPort)
@@ -45,6 +53,14 @@ Namespace EnterpriseDT.Net.Ftp
                 ftp.Config.DataConnectionReadTimeout = Timeout
                 ftp.Connect()
             End If
+        End Sub
+
+        ''' <summary>Trusts the server only when a line of the known_hosts file names it and holds its key.</summary>
+        Private Sub CheckHostKey(sender As Object, e As Renci.SshNet.Common.HostKeyEventArgs)
+            Dim host = If(ServerPort = 22, ServerAddress, String.Format("[{0}]:{1}", ServerAddress, ServerPort))
+            Dim key = Convert.ToBase64String(e.HostKey)
+            e.CanTrust = File.ReadLines(KnownHosts.KnownHostsFile).Select(Function(l) l.Split(" "c)).
+                Any(Function(f) f.Length >= 3 AndAlso f(0).Split(","c).Contains(host) AndAlso f(2) = key)
         End Sub
 
         Public ReadOnly Property IsConnected As Boolean
