@@ -344,13 +344,15 @@ Public Class SplioGenerate
             Using ctx As New dcSplioDataContext(gCxString)
                 Dim l = From a In ctx.Article Select String.Format("{0};""{1}"";{2}", a.id, a.libelle, a.pVente)
 
+                Dim written As Integer = 0
                 Using sw As New StreamWriter(fileName, False, System.Text.Encoding.UTF8)
                     sw.WriteLine(gConfig.headers.First(Function(x) x.OutputType = OutputFileType.Products).FileHeader)
                     For Each s In l
                         sw.WriteLine(s)
+                        written += 1
                     Next
                 End Using
-                result = String.Format("{0} lignes{1}", l.Count, vbCrLf)
+                result = String.Format("{0} lignes{1}", written, vbCrLf)
             End Using
             Return True
         Catch ex As Exception
@@ -375,13 +377,15 @@ Public Class SplioGenerate
                         And t.idFidel <> 0 _
                         Select String.Format("{0};{1};{2};{3};{4}", l.idTicket, l.idArticle, l.pVente, l.remise, l.TVA)
 
+                Dim written As Integer = 0
                 Using sw As New StreamWriter(fileName, False, System.Text.Encoding.UTF8)
                     sw.WriteLine(gConfig.headers.First(Function(x) x.OutputType = OutputFileType.OrderItems).FileHeader)
                     For Each s In li
                         sw.WriteLine(s)
+                        written += 1
                     Next
                 End Using
-                result = String.Format("{0} lignes{1}", li.Count, vbCrLf)
+                result = String.Format("{0} lignes{1}", written, vbCrLf)
             End Using
             Return True
         Catch ex As Exception
